@@ -103,7 +103,7 @@ Partial Public Class frmMain
 
         '取得工具名称
         MyName = Replace(Application.ExecutablePath, ".exe", "")
-        MyName = Mid(MyName, MyName.LastIndexOf("\") + 2)
+        MyName = Mid(MyName, MyName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 2)
         Me.Text = MyName
 
         Dim ACCESSCN As New OleDbConnection
@@ -112,7 +112,7 @@ Partial Public Class frmMain
 
         '初始化系统数据库
         Dim sMyName As String = Application.ExecutablePath
-        SysDBName = Mid(sMyName, 1, sMyName.LastIndexOf("\") + 1) & SysDBName
+        SysDBName = Mid(sMyName, 1, sMyName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) & SysDBName
 
         If Dir(SysDBName) = "" Then
             lbMsg.ForeColor = ErrColor

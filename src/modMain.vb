@@ -4,7 +4,7 @@ Module modMain
 
     '系统本地数据库的路径与名称
     '注：在此没有直接给一个软件安装后的路径，主要用来调试。采用动态获取软件安装路径的方式
-    Public SysDBName As String = "\bin\Config.TST"
+    Public SysDBName As String = "/bin/Config.TST"
     '系统本地数据库的密码认证
     '注：如果你修改了本地系统库的密码，同时也应该修改本经密码，否则将不能获取系统本地库的连接
     Public SysDBPass As String = "YOUR_DB_PASSWORD"
@@ -30,7 +30,7 @@ Module modMain
     Public OKColor As System.Drawing.Color = System.Drawing.Color.Black
 
     ''' <summary>
-    ''' Returns the application startup folder, always ending in a backslash.
+    ''' Returns the application startup folder, always ending in the directory separator.
     ''' </summary>
     Public Function GetSysPath() As String
         Dim InfoStr As String
@@ -38,9 +38,9 @@ Module modMain
 
         InfoStr = System.Windows.Forms.Application.StartupPath
         LastChar = Mid(InfoStr, Len(InfoStr), 1)
-        ' Adds the backslash only when it is missing, so a folder that already ends in one is not
+        ' Adds the separator only when it is missing, so a folder that already ends in one is not
         ' doubled and callers can append file names directly.
-        If LastChar <> "\" Then InfoStr = InfoStr & "\"
+        If LastChar <> IO.Path.DirectorySeparatorChar Then InfoStr = InfoStr & IO.Path.DirectorySeparatorChar
 
         GetSysPath = InfoStr
 
