@@ -128,7 +128,7 @@ Public Class frmGongJu
         lbMsg.ForeColor = OKColor
         lbMsg.Text = "数据库文件备份成功。"
 
-        Dim I As Integer = CInt(UFDataMDF.LastIndexOf("\").ToString)
+        Dim I As Integer = CInt(UFDataMDF.LastIndexOf(IO.Path.DirectorySeparatorChar).ToString)
         Dim dbPath As String = UFDataMDF.Substring(0, I)
 
         Dim Field(), Values(), dbSql As String, dbSqlFile As String
@@ -202,13 +202,13 @@ Public Class frmGongJu
         ' The token and the database name are paired by index in Values and Field.
         Values(0) = "&&ZHiYiDBName&&"
         Field(0) = MingCHeng
-        dbSqlFile = GetSysPath() & "BIN\ZHiYi.sql"
+        dbSqlFile = GetSysPath() & "bin/ZHiYi.sql"
         If clsCN.ExecSQLFileWithValue(dbSqlFile, Values, Field) Then
             lbMsg.ForeColor = OKColor
             lbMsg.Text = "数据库置疑已经修复。"
         Else
             lbMsg.ForeColor = ErrColor
-            lbMsg.Text = ErrMSG
+            lbMsg.Text = clsCN.ErrMsg
         End If
         dbCN.Close()
         ' The repair runs once per form, since the source files have already been moved.
