@@ -37,12 +37,12 @@ Public Class FrmBrowPic
 		sSysPath = GetSysPath()
         If bOption = True Then
             iAt = CInt(Val(str))
-			picJieTu.Image = System.Drawing.Image.FromFile(clsThis.GetFilePath(sSysPath) & "bin\" & Pic(iAt))
+			picJieTu.Image = System.Drawing.Image.FromFile(clsThis.GetFilePath(sSysPath) & "bin/" & Pic(iAt))
         Else
             Select Case str
                 Case "first"
 					For i = 0 To count
-						FileName = clsThis.GetFilePath(sSysPath) & "bin\" & Pic(i)
+						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
                         If Dir(FileName) <> "" Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
@@ -51,7 +51,7 @@ Public Class FrmBrowPic
 					Next
                 Case "priod"
                     For i = (iAt - 1) To 0 Step -1
-						FileName = clsThis.GetFilePath(sSysPath) & "bin\" & Pic(i)
+						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
                         If Dir(FileName) <> "" Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
@@ -60,7 +60,7 @@ Public Class FrmBrowPic
                     Next
                 Case "next"
                     For i = (iAt + 1) To count
-						FileName = clsThis.GetFilePath(sSysPath) & "bin\" & Pic(i)
+						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
                         If Dir(FileName) <> "" Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
@@ -69,7 +69,7 @@ Public Class FrmBrowPic
                     Next
                 Case "last"
 					For i = count To iAt Step -1
-						FileName = clsThis.GetFilePath(sSysPath) & "bin\" & Pic(i)
+						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
                         If Dir(FileName) <> "" Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i

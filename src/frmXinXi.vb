@@ -96,7 +96,7 @@ Public Class frmXinXi
                     lbDianHua.Text = Trim(rsErr.Item("GongSiDianHua").ToString)
                     lbSHouJi.Text = Trim(rsErr.Item("GongSiSHouJi").ToString)
                     lbYouXiang.Text = Trim(rsErr.Item("GongSiYouXiang").ToString)
-                    sResult = sPath & "bin\LOGO"
+                    sResult = sPath & "bin/LOGO"
                     If Dir(sResult) <> "" Then
                         picLogo.Image = Image.FromFile(sResult)
                     End If
@@ -110,7 +110,7 @@ Public Class frmXinXi
 
         '显示图片
         For i = 0 To iColn
-            sResult = modMain.GetSysPath & "BIN/" & modMain.Pic(i)
+            sResult = modMain.GetSysPath & "bin/" & modMain.Pic(i)
             If (modMain.Pic(i) <> "") And (Dir(sResult) <> "") Then
                 Select Case i
                     Case 0
@@ -118,13 +118,13 @@ Public Class frmXinXi
                         picJieTu0.Tag = "0"
                     Case 1
                         picJieTu1.Image = Image.FromFile(sResult)
-                        picJieTu1.Tag = "0"
+                        picJieTu1.Tag = "1"
                     Case 2
                         picJieTu2.Image = Image.FromFile(sResult)
-                        picJieTu2.Tag = "0"
+                        picJieTu2.Tag = "2"
                     Case 3
                         picJieTu3.Image = Image.FromFile(sResult)
-                        picJieTu3.Tag = "0"
+                        picJieTu3.Tag = "3"
                 End Select
             End If
         Next
