@@ -46,6 +46,19 @@ Public Class RepairTests
         Return File.ReadAllLines(Path.Combine(Data, "catalog")).Select(Function(l) l.Split(ControlChars.Tab)).Where(Function(f) f(0) = Name).Select(Function(f) f(1)).FirstOrDefault()
     End Function
 
+    '## A repair window given the data file, the log file and UFDATA_001, after 确定, answered Yes.
+    Private Function Repair() As frmGongJu
+        Dim Form As New frmGongJu
+        Using User As New Answerer
+            Form.Show()
+            Form.txtUFDataMDF.Text = Mdf
+            Form.txtUFDataLDF.Text = Ldf
+            Form.txtMingCHeng.Text = "UFDATA_001"
+            Form.btQueDing.PerformClick()
+        End Using
+        Return Form
+    End Function
+
     <Fact>
     Public Sub Login_ChecksTheBoxesAndSavesTheSettingsThenOpensTheRepairWindow()
         Using Form As New frmMain, User As New Answerer With {.CloseForm = "frmGongJu"}
@@ -123,30 +136,17 @@ Public Class RepairTests
         End Using
 
         ' The database is in the catalog now: creating it again fails, the files stay renamed.
-        Using Form As New frmGongJu, User As New Answerer
-            Form.Show()
-            Form.txtUFDataMDF.Text = Mdf
-            Form.txtUFDataLDF.Text = Ldf
-            Form.txtMingCHeng.Text = "UFDATA_001"
-            Form.btQueDing.PerformClick()
-            Assert.Equal("建立同名数据库失败。", Form.lbMsg.Text)
-            Assert.Contains("Database 'UFDATA_001' already exists.", clsCN.ErrMsg)
-            Assert.True(File.Exists(Mdf & "~1"))
-        End Using
+        Assert.Equal("建立同名数据库失败。", Repair().lbMsg.Text)
+        Assert.Contains("Database 'UFDATA_001' already exists.", clsCN.ErrMsg)
+        Assert.True(File.Exists(Mdf & "~1"))
     End Sub
 
     <Fact>
     Public Sub Repair_WhoseScriptFails_ShowsTheServersReason()
         File.WriteAllText(Mdf, "damaged")
-        Using Form As New frmGongJu, User As New Answerer
-            Form.Show()
-            Form.txtUFDataMDF.Text = Mdf
-            Form.txtUFDataLDF.Text = Ldf
-            Form.txtMingCHeng.Text = "UFDATA_001"
-            Form.btQueDing.PerformClick()
-            Assert.StartsWith(Mdf & " is not a primary database file.", Form.lbMsg.Text)
-            Assert.Equal(Form.lbMsg.ForeColor, modMain.ErrColor)
-        End Using
+        Dim Form As frmGongJu = Repair()
+        Assert.StartsWith(Mdf & " is not a primary database file.", Form.lbMsg.Text)
+        Assert.Equal(modMain.ErrColor, Form.lbMsg.ForeColor)
     End Sub
 
     <Fact>
