@@ -18,7 +18,7 @@ Namespace clsGongJu
                 Dim clsPTCN As New clsConn.clsConn
                 Dim CN As OleDbConnection
                 Dim DR As OleDbDataReader
-                Dim sMingCHeng As String
+                Dim sGJBianHao, sMingCHeng, sPTBanBen As String
                 Dim iResult As Integer
 
                 clsGJCN.DBName = sGongJuPath & "bin/Config.TST"
@@ -32,34 +32,37 @@ Namespace clsGongJu
                     CN = clsGJCN.AccessLink()
                     DR = clsGJCN.GetDROle("SELECT BianHao, MingCHeng FROM XinXi", CN)
                     DR.Read()
-                    If Trim(DR("BianHao").ToString) <> sBianHao Then iResult = -3
+                    sGJBianHao = Trim(DR("BianHao").ToString)
                     sMingCHeng = Trim(DR("MingCHeng").ToString)
                     DR.Close()
                     CN.Close()
                 Catch ex As Exception
                     Return -5
                 End Try
-                If iResult = -3 Then Return -3
+                If sGJBianHao <> sBianHao Then Return -3
 
-                CN = clsPTCN.AccessLink()
                 Try
+                    CN = clsPTCN.AccessLink()
                     DR = clsPTCN.GetDROle("SELECT BanBen FROM XinXi", CN)
                     DR.Read()
-                    If sBanBen <> "-1" And Trim(DR("BanBen").ToString) <> sBanBen Then iResult = -4
+                    sPTBanBen = Trim(DR("BanBen").ToString)
                     DR.Close()
                 Catch ex As Exception
-                    iResult = -6
+                    CN.Close()
+                    Return -6
                 End Try
-                If iResult = 0 Then
-                    If clsPTCN.ExecSQLOle("UPDATE GongJu SET MingCHeng = ?, LuJing = ? WHERE BianHao = ?", CN, sMingCHeng, sLuJing, sBianHao) = 0 Then
-                        clsPTCN.ExecSQLOle("INSERT INTO GongJu (BianHao, MingCHeng, LuJing) VALUES (?, ?, ?)", CN, sBianHao, sMingCHeng, sLuJing)
-                        iResult = 1
-                    Else
-                        iResult = 2
-                    End If
+                If sBanBen <> "-1" And sBanBen <> sPTBanBen Then
+                    CN.Close()
+                    Return -4
+                End If
+
+                If clsPTCN.ExecSQLOle("UPDATE GongJu SET MingCHeng = ?, LuJing = ? WHERE BianHao = ?", CN, sMingCHeng, sLuJing, sBianHao) = 0 Then
+                    clsPTCN.ExecSQLOle("INSERT INTO GongJu (BianHao, MingCHeng, LuJing) VALUES (?, ?, ?)", CN, sBianHao, sMingCHeng, sLuJing)
+                    iResult = 1
+                Else
+                    iResult = 2
                 End If
                 CN.Close()
-                If iResult < 0 Then Return iResult
 
                 Try
                     IO.File.Copy(sPingTaiPath & "bin/LOGO", sGongJuPath & "bin/LOGO", True)
