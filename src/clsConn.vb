@@ -40,7 +40,7 @@ Namespace clsConn
 
         '## 连接 SQL Server，失败时返回 Nothing，原因在 ErrMsg。
         Public Function ConnSQL() As SqlConnection
-            Dim cn As New SqlConnection("Data Source=" & DBServer & ";Initial Catalog=" & DBName & ";User ID=" & DBUser & ";Password=" & DBPass & ";Pooling=false")
+            Dim cn As New SqlConnection(New SqlConnectionStringBuilder With {.DataSource = DBServer, .InitialCatalog = DBName, .UserID = DBUser, .Password = DBPass, .Pooling = False}.ConnectionString)
             Try
                 cn.Open()
                 Return cn
