@@ -12,7 +12,7 @@ Public Class OleDbConnection
     Public Sub New(ByVal ConnectionString As String)
         Dim Builder As New System.Data.Common.DbConnectionStringBuilder
         Builder.ConnectionString = ConnectionString
-        Inner = New SqliteConnection("Data Source=" & Builder("Data Source").ToString)
+        Inner = New SqliteConnection("Data Source=" & Builder("Data Source").ToString & ";FailIfMissing=True")
     End Sub
 
     Public Sub Open()
