@@ -14,9 +14,7 @@ Public MustInherit Class Lay
     Protected Shared ReadOnly PlatformBin As String = Path.Combine(Path.GetDirectoryName(Application.StartupPath), "bin")
 
     Protected Sub New()
-        For Each Folder As String In New String() {ToolBin, PlatformBin}
-            If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
-        Next
+        Clear()
         Copy(Path.Combine(Top, "src", "bin"), ToolBin)
         GALDAREN.modMain.SysDBName = "/bin/Config.TST"
     End Sub
@@ -25,6 +23,10 @@ Public MustInherit Class Lay
         For Each Shown As Form In Application.OpenForms.Cast(Of Form).ToList()
             Shown.Dispose()
         Next
+        Clear()
+    End Sub
+
+    Private Shared Sub Clear()
         For Each Folder As String In New String() {ToolBin, PlatformBin}
             If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
         Next
