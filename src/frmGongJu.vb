@@ -91,7 +91,7 @@ Public Class frmGongJu
         Catch ex As Exception
 
         End Try
-        dbCN.Close()
+        If Not dbCN Is Nothing Then dbCN.Close()
     End Sub
 
     Private Sub btUFDataLDF_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btUFDataLDF.Click
@@ -121,10 +121,18 @@ Public Class frmGongJu
         lbMsg.Text = "正在备份数据库文件..."
         lbMsg.Refresh()
         ' The originals are renamed first so that CREATE DATABASE can put fresh files at the same
-        ' paths. These "~1" copies are what gets put back later. If creation fails or the user
-        ' cancels, the originals stay under the "~1" names.
+        ' paths. These "~1" copies are what gets put back later. If the log file cannot be renamed
+        ' or creation fails, they are put back at once; if the user cancels, the originals stay
+        ' under the "~1" names.
         File.Move(UFDataMDF, UFDataMDF & "~1")
-        File.Move(UFDataLDF, UFDataLDF & "~1")
+        Try
+            File.Move(UFDataLDF, UFDataLDF & "~1")
+        Catch ex As Exception
+            File.Move(UFDataMDF & "~1", UFDataMDF)
+            lbMsg.ForeColor = ErrColor
+            lbMsg.Text = ex.Message
+            Return
+        End Try
         lbMsg.ForeColor = OKColor
         lbMsg.Text = "数据库文件备份成功。"
 
@@ -150,6 +158,8 @@ Public Class frmGongJu
             lbMsg.ForeColor = ErrColor
             lbMsg.Text = "建立同名数据库失败。"
             lbMsg.Refresh()
+            File.Move(UFDataMDF & "~1", UFDataMDF)
+            File.Move(UFDataLDF & "~1", UFDataLDF)
             Return
         End If
         Call StopCn()
@@ -210,7 +220,7 @@ Public Class frmGongJu
             lbMsg.ForeColor = ErrColor
             lbMsg.Text = clsCN.ErrMsg
         End If
-        dbCN.Close()
+        If Not dbCN Is Nothing Then dbCN.Close()
         ' The repair runs once per form, since the source files have already been moved.
         btQueDing.Enabled = False
     End Sub

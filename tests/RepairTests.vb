@@ -104,6 +104,11 @@ Public Class RepairTests
             User.Choose = Ldf
             Form.btUFDataMDF.PerformClick()
             Assert.Equal({Ldf, ""}, {Form.txtUFDataMDF.Text, Form.txtMingCHeng.Text})
+            ' With the service stopped the name stays empty too.
+            Service("stop")
+            User.Choose = Mdf
+            Form.btUFDataMDF.PerformClick()
+            Assert.Equal({Mdf, ""}, {Form.txtUFDataMDF.Text, Form.txtMingCHeng.Text})
         End Using
     End Sub
 
@@ -135,10 +140,11 @@ Public Class RepairTests
             Assert.Equal("数据库置疑已经修复。", User.Said.Last())
         End Using
 
-        ' The database is in the catalog now: creating it again fails, the files stay renamed.
+        ' The database is in the catalog now: creating it again fails and the files are put back.
         Assert.Equal("建立同名数据库失败。", Repair().lbMsg.Text)
         Assert.Contains("Database 'UFDATA_001' already exists.", clsCN.ErrMsg)
-        Assert.True(File.Exists(Mdf & "~1"))
+        Assert.Equal({"PRIMARY FILE OF DATABASE UFDATA_001" & vbLf & "rows", "log of UFDATA_001"}, {File.ReadAllText(Mdf), File.ReadAllText(Ldf)})
+        Assert.Empty(Directory.GetFiles(Data, "*~1"))
     End Sub
 
     <Fact>
@@ -147,6 +153,14 @@ Public Class RepairTests
         Dim Form As frmGongJu = Repair()
         Assert.StartsWith(Mdf & " is not a primary database file.", Form.lbMsg.Text)
         Assert.Equal(modMain.ErrColor, Form.lbMsg.ForeColor)
+    End Sub
+
+    <Fact>
+    Public Sub Repair_WhoseServiceRefusesTheLoginAfterTheRestart_ShowsTheReason()
+        File.WriteAllText(Path.Combine(Data, "settings"), "Port=" & Server.Split(","c)(1) & vbLf & "Login=sa" & vbLf & "Password=changed" & vbLf)
+        Dim Form As frmGongJu = Repair()
+        Assert.StartsWith("Login failed for user 'sa'.", Form.lbMsg.Text)
+        Assert.False(Form.btQueDing.Enabled)
     End Sub
 
     <Fact>
