@@ -37,13 +37,15 @@ Public Class FrmBrowPic
 		sSysPath = GetSysPath()
         If bOption = True Then
             iAt = CInt(Val(str))
-			picJieTu.Image = System.Drawing.Image.FromFile(clsThis.GetFilePath(sSysPath) & "bin/" & Pic(iAt))
+			FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(iAt)
+			If Dir(FileName) <> "" Then picJieTu.Image = System.Drawing.Image.FromFile(FileName)
         Else
+            Dim OldImage As System.Drawing.Image = picJieTu.Image
             Select Case str
                 Case "first"
 					For i = 0 To count
 						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
-                        If Dir(FileName) <> "" Then
+                        If (Pic(i) <> "") And (Dir(FileName) <> "") Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
                             Exit For
@@ -52,7 +54,7 @@ Public Class FrmBrowPic
                 Case "priod"
                     For i = (iAt - 1) To 0 Step -1
 						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
-                        If Dir(FileName) <> "" Then
+                        If (Pic(i) <> "") And (Dir(FileName) <> "") Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
                             Exit For
@@ -61,7 +63,7 @@ Public Class FrmBrowPic
                 Case "next"
                     For i = (iAt + 1) To count
 						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
-                        If Dir(FileName) <> "" Then
+                        If (Pic(i) <> "") And (Dir(FileName) <> "") Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
                             Exit For
@@ -70,13 +72,14 @@ Public Class FrmBrowPic
                 Case "last"
 					For i = count To iAt Step -1
 						FileName = clsThis.GetFilePath(sSysPath) & "bin/" & Pic(i)
-                        If Dir(FileName) <> "" Then
+                        If (Pic(i) <> "") And (Dir(FileName) <> "") Then
                             picJieTu.Image = System.Drawing.Image.FromFile(FileName)
                             iAt = i
                             Exit For
                         End If
 					Next
 			End Select
+            If Not OldImage Is Nothing AndAlso Not OldImage Is picJieTu.Image Then OldImage.Dispose()
 		End If
     End Sub
 End Class

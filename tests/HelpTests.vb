@@ -79,4 +79,16 @@ Public Class HelpTests
         Raise(Browser.picJieTu, "DoubleClick")
         Assert.True(Browser.IsDisposed)
     End Sub
+
+    <Fact>
+    Public Sub Browser_OpensOnAScreenshotGoneSinceTheHelpWindowShowedItAndStepsOverEmptySlots()
+        Sql(Config, "UPDATE XinXi SET Pic1 = ''")
+        Dim Form As frmXinXi = Help()
+        File.Delete(Path.Combine(ToolBin, "s30.png"))
+        Raise(Form.picJieTu2, "DoubleClick")
+        Dim Browser As FrmBrowPic = Application.OpenForms.OfType(Of FrmBrowPic).Single()
+        Assert.Null(Browser.picJieTu.Image)
+        Raise(Browser.tbMain, "ButtonClick", New ToolBarButtonClickEventArgs(Browser.tbMain.Buttons.Cast(Of ToolBarButton).Single(Function(b) CStr(b.Tag) = "priod")))
+        Assert.Equal(10, Width(Browser.picJieTu))
+    End Sub
 End Class
