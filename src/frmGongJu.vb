@@ -76,7 +76,7 @@ Public Class frmGongJu
         If Dir(txtUFDataMDF.Text) = "" Then
             Return
         End If
-        Dim dbCN As New SqlClient.SqlConnection
+        Dim dbCN As SqlClient.SqlConnection
         Dim dR As SqlDataReader
         ' The path is quoted the same way. Any failure reading the file header is ignored and
         ' leaves the name box unchanged.
@@ -115,7 +115,7 @@ Public Class frmGongJu
     End Sub
 
     Private Sub XiuFu()
-        Dim dbCN As New SqlClient.SqlConnection
+        Dim dbCN As SqlClient.SqlConnection
 
         lbMsg.ForeColor = Color.Black
         lbMsg.Text = "正在备份数据库文件..."
@@ -136,12 +136,11 @@ Public Class frmGongJu
         lbMsg.ForeColor = OKColor
         lbMsg.Text = "数据库文件备份成功。"
 
-        Dim I As Integer = CInt(UFDataMDF.LastIndexOf(IO.Path.DirectorySeparatorChar).ToString)
+        Dim I As Integer = UFDataMDF.LastIndexOf(IO.Path.DirectorySeparatorChar)
         Dim dbPath As String = UFDataMDF.Substring(0, I)
 
-        Dim Field(), Values(), dbSql As String, dbSqlFile As String
-        Dim dbPa() As String
-        Dim Mgstyle As MsgBoxStyle
+        Dim Field(), Values(), dbSqlFile As String
+        Dim MsgResult As MsgBoxResult
         Dim sqlADB As String
         ' Closing brackets are doubled inside the identifier and single quotes inside literals.
         ' For example, a]b becomes [a]]b] and O'K becomes 'O''K'.
@@ -165,14 +164,14 @@ Public Class frmGongJu
         Call StopCn()
         ' Yes continues, No stops the service again and asks again, and Cancel leaves the files as
         ' they are at this point.
-        Mgstyle = MsgBox("请确认数据库服务已经停止。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
-        If Mgstyle = MsgBoxResult.Cancel Then
+        MsgResult = MsgBox("请确认数据库服务已经停止。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
+        If MsgResult = MsgBoxResult.Cancel Then
             Exit Sub
         End If
-        Do While Mgstyle = MsgBoxResult.No
+        Do While MsgResult = MsgBoxResult.No
             Call StopCn()
-            Mgstyle = MsgBox("请确认数据库服务已经停止。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
-            If Mgstyle = MsgBoxResult.Cancel Then
+            MsgResult = MsgBox("请确认数据库服务已经停止。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
+            If MsgResult = MsgBoxResult.Cancel Then
                 Exit Sub
             End If
         Loop
@@ -190,14 +189,14 @@ Public Class frmGongJu
         lbMsg.Refresh()
 
         Call StartCN()
-        Mgstyle = MsgBox("请确认数据库服务已经启动。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
-        If Mgstyle = MsgBoxResult.Cancel Then
+        MsgResult = MsgBox("请确认数据库服务已经启动。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
+        If MsgResult = MsgBoxResult.Cancel Then
             Exit Sub
         End If
-        Do While Mgstyle = MsgBoxResult.No
+        Do While MsgResult = MsgBoxResult.No
             Call StartCN()
-            Mgstyle = MsgBox("请确认数据库服务已经启动。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
-            If Mgstyle = MsgBoxResult.Cancel Then
+            MsgResult = MsgBox("请确认数据库服务已经启动。", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "提示")
+            If MsgResult = MsgBoxResult.Cancel Then
                 Exit Sub
             End If
         Loop
@@ -208,7 +207,6 @@ Public Class frmGongJu
         lbMsg.Refresh()
         Values = New String(0) {}
         Field = New String(0) {}
-        dbPa = New String(10) {}
         ' The token and the database name are paired by index in Values and Field.
         Values(0) = "&&ZHiYiDBName&&"
         Field(0) = MingCHeng
