@@ -66,16 +66,15 @@ Partial Public Class frmMain
             lbMsg.Text = "请录入服务器用户名！"
             txtUser.Focus()
         Else
-            Dim clsGJ As New clsGongJu.clsGongJu
             clsCN.DBServer = txtServer.Text
             clsCN.DBUser = txtUser.Text
             clsCN.DBPass = txtPass.Text
             clsCN.DBName = "master"
-            Dim MSqlCn As New SqlClient.SqlConnection
+            Dim MSqlCn As SqlClient.SqlConnection
             MSqlCn = clsCN.ConnSQL
             If IsNothing(MSqlCn) = False Then
                 MSqlCn.Close()
-                Dim OleCN As New OleDbConnection
+                Dim OleCN As OleDbConnection
                 clsAccCN.DBName = SysDBName
                 clsAccCN.DBPass = SysDBPass
                 OleCN = clsAccCN.AccessLink()
@@ -106,8 +105,8 @@ Partial Public Class frmMain
         MyName = Mid(MyName, MyName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 2)
         Me.Text = MyName
 
-        Dim ACCESSCN As New OleDbConnection
-        Dim PrintDR As OleDbDataReader
+        Dim ACCESSCN As OleDbConnection
+        Dim XinXiDR As OleDbDataReader
         Dim sSQL As String
 
         '初始化系统数据库
@@ -123,16 +122,16 @@ Partial Public Class frmMain
             ACCESSCN = clsAccCN.AccessLink()
 
             sSQL = "SELECT DBServer, DBUser, DBPass, ZHangTao, NianDu, CHanPinLei, GongSiMingCHeng FROM XinXi"
-            PrintDR = clsAccCN.GetDROle(sSQL, ACCESSCN)
-            If PrintDR.Read Then
-                txtServer.Text = Trim(PrintDR("DBServer").ToString)
-                txtUser.Text = Trim(PrintDR("DBUser").ToString)
-                txtPass.Text = Trim(PrintDR("DBPass").ToString)
-                CHanPinLei = Trim(PrintDR("CHanPinLei").ToString) & "工具"
+            XinXiDR = clsAccCN.GetDROle(sSQL, ACCESSCN)
+            If XinXiDR.Read Then
+                txtServer.Text = Trim(XinXiDR("DBServer").ToString)
+                txtUser.Text = Trim(XinXiDR("DBUser").ToString)
+                txtPass.Text = Trim(XinXiDR("DBPass").ToString)
+                CHanPinLei = Trim(XinXiDR("CHanPinLei").ToString) & "工具"
                 lbCHanPinLei.Text = CHanPinLei
-                Me.Text = Me.Text & "  " & Trim(PrintDR("GongSiMingCHeng").ToString)
+                Me.Text = Me.Text & "  " & Trim(XinXiDR("GongSiMingCHeng").ToString)
             End If
-            PrintDR.Close()
+            XinXiDR.Close()
             ACCESSCN.Close()
 
             If txtServer.Text = "" Then txtServer.Text = "127.0.0.1"
