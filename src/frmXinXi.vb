@@ -49,9 +49,9 @@ Public Class frmXinXi
     End Sub
 
     Private Sub frmXinXi_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim Con As OleDbConnection = New OleDbConnection
+        Dim Con As OleDbConnection
         Dim i As Integer
-        Dim rsErr As OleDbDataReader
+        Dim rsXinXi As OleDbDataReader
         Dim sResult As String
         Dim sPath As String
         Dim sSql As String
@@ -61,41 +61,41 @@ Public Class frmXinXi
         Con = modMain.clsAccCN.AccessLink
         sSql = "SELECT BianHao, CHanPin, MoKuai, RiQi, MingCHeng, SHuoMing, LeiXing, XingZHi, XianSHi, GongSiMingCHeng, GongSiDiZHi, GongSiWangZHi, GongSiCHuanZHen, GongSiLianXiRen, GongSiDianHua, GongSiSHouJi, GongSiYouXiang, GongSiTouSu, GongSiLOGO, Pic0, Pic1, Pic2, Pic3 FROM XinXi"
 
-        rsErr = modMain.clsAccCN.GetDROle(sSql, Con)
+        rsXinXi = modMain.clsAccCN.GetDROle(sSql, Con)
 
         ' The Pic array's upper bound sets how many PicN columns are read, so it must not exceed
         ' 3: the query selects only Pic0 to Pic3, and only four picture boxes are handled.
         Dim iColn As Integer = modMain.Pic.GetUpperBound(0)
 
-        If rsErr.Read Then
-            txtBianHao.Text = rsErr.Item("BianHao").ToString
-            txtXingZHi.Text = Trim(rsErr.Item("XingZHi").ToString)
-            txtLeiXing.Text = Trim(rsErr.Item("LeiXing").ToString)
-            txtCHanPin.Text = rsErr.Item("CHanPin").ToString
-            txtMoKuai.Text = rsErr.Item("MoKuai").ToString
-            txtRiQi.Text = rsErr.Item("RiQi").ToString
-            txtMingCHeng.Text = rsErr.Item("MingCHeng").ToString
+        If rsXinXi.Read Then
+            txtBianHao.Text = rsXinXi.Item("BianHao").ToString
+            txtXingZHi.Text = Trim(rsXinXi.Item("XingZHi").ToString)
+            txtLeiXing.Text = Trim(rsXinXi.Item("LeiXing").ToString)
+            txtCHanPin.Text = rsXinXi.Item("CHanPin").ToString
+            txtMoKuai.Text = rsXinXi.Item("MoKuai").ToString
+            txtRiQi.Text = rsXinXi.Item("RiQi").ToString
+            txtMingCHeng.Text = rsXinXi.Item("MingCHeng").ToString
             ' A "//" in the stored description marks a line break, so "a//b" shows as two lines.
-            txtSHuoMing.Text = Replace(rsErr.Item("SHuoMing").ToString, "//", vbCrLf)
+            txtSHuoMing.Text = Replace(rsXinXi.Item("SHuoMing").ToString, "//", vbCrLf)
 
             For i = 0 To iColn
-                modMain.Pic(i) = Trim(rsErr.Item("Pic" & Trim(i.ToString)).ToString)
+                modMain.Pic(i) = Trim(rsXinXi.Item("Pic" & i).ToString)
             Next
 
             '显示公司信息
-            sResult = Trim(rsErr.Item("XianSHi").ToString)
+            sResult = Trim(rsXinXi.Item("XianSHi").ToString)
             ' Company details appear only when XianSHi trims to exactly "1"; otherwise the panel
             ' stays hidden as designed.
             Select Case sResult
                 Case "1"
-                    lbGSMingCHeng.Text = Trim(rsErr.Item("GongSiMingCHeng").ToString)
-                    lbDiZHi.Text = Trim(rsErr.Item("GongSiDiZHi").ToString)
-                    lbWangZHi.Text = Trim(rsErr.Item("GongSiWangZHi").ToString)
-                    lbCHuanZHen.Text = Trim(rsErr.Item("GongSiCHuanZHen").ToString)
-                    lbLianXiRen.Text = Trim(rsErr.Item("GongSiLianXiRen").ToString)
-                    lbDianHua.Text = Trim(rsErr.Item("GongSiDianHua").ToString)
-                    lbSHouJi.Text = Trim(rsErr.Item("GongSiSHouJi").ToString)
-                    lbYouXiang.Text = Trim(rsErr.Item("GongSiYouXiang").ToString)
+                    lbGSMingCHeng.Text = Trim(rsXinXi.Item("GongSiMingCHeng").ToString)
+                    lbDiZHi.Text = Trim(rsXinXi.Item("GongSiDiZHi").ToString)
+                    lbWangZHi.Text = Trim(rsXinXi.Item("GongSiWangZHi").ToString)
+                    lbCHuanZHen.Text = Trim(rsXinXi.Item("GongSiCHuanZHen").ToString)
+                    lbLianXiRen.Text = Trim(rsXinXi.Item("GongSiLianXiRen").ToString)
+                    lbDianHua.Text = Trim(rsXinXi.Item("GongSiDianHua").ToString)
+                    lbSHouJi.Text = Trim(rsXinXi.Item("GongSiSHouJi").ToString)
+                    lbYouXiang.Text = Trim(rsXinXi.Item("GongSiYouXiang").ToString)
                     sResult = sPath & "bin/LOGO"
                     If Dir(sResult) <> "" Then
                         picLogo.Image = Image.FromFile(sResult)
@@ -105,7 +105,7 @@ Public Class frmXinXi
         End If
         ' All fields, including the picture names, are copied out before the reader and connection
         ' close.
-        rsErr.Close()
+        rsXinXi.Close()
         Con.Close()
 
         '显示图片
